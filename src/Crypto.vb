@@ -191,7 +191,7 @@ Public Class Crypto
             Else
                 strTarget = PlainFile
             End If
-            Dim mWrite As FileStream = File.OpenWrite(strTarget)
+            Dim mWrite As FileStream = File.Create(strTarget)
             mWrite.Write(mBuffer, 0, intDec)
             mWrite.Close()
             If blnReplace Then
@@ -211,7 +211,8 @@ Public Class Crypto
             If Base64 Then
                 btInput = Convert.FromBase64String(EncryptedString)
             Else
-                btInput = BytesFromString(EncryptedString)
+                btInput = New Byte(EncryptedString.Length * 2 - 1) {}
+                Buffer.BlockCopy(EncryptedString.ToCharArray(), 0, btInput, 0, btInput.Length)
             End If
             Dim msInput As New MemoryStream(btInput)
             Dim msDecrypt As System.IO.MemoryStream
@@ -233,7 +234,7 @@ Public Class Crypto
             Else
                 strTarget = EncryptedFile
             End If
-            Dim mWrite As FileStream = File.OpenWrite(strTarget)
+            Dim mWrite As FileStream = File.Create(strTarget)
             Dim mRDM As New RijndaelManaged
             mRDM.Key = mbytKey
             mRDM.IV = mbytIV
@@ -265,7 +266,10 @@ Public Class Crypto
             If Base64 Then
                 Return Convert.ToBase64String(msCipher.ToArray)
             Else
-                Return BytesToString(msCipher.ToArray)
+                Dim btCipher As Byte() = msCipher.ToArray
+                Dim chCipher(btCipher.Length \ 2 - 1) As Char
+                Buffer.BlockCopy(btCipher, 0, chCipher, 0, btCipher.Length)
+                Return New String(chCipher)
             End If
         Catch ex As Exception
             Debug.WriteLine("_EncryptString Error: " & ex.ToString)
