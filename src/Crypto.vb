@@ -77,7 +77,7 @@ Public Class Crypto
                 Return msDecrypted
             Catch ex As Exception
                 Debug.WriteLine("DecryptStream Error: " & ex.ToString)
-                Return New System.IO.MemoryStream
+                Throw
             End Try
         Else
             Throw New Exception(mksKeyNotSetException)
@@ -124,7 +124,7 @@ Public Class Crypto
                 mRDM.Key = mbytKey
                 mRDM.IV = mbytIV
                 Dim trans As ICryptoTransform = mRDM.CreateEncryptor()
-                Dim csEncr As New CryptoStream(msEncrypt, trans, CryptoStreamMode.Write)
+                Dim csEncr As New CryptoStream(msEncrypt, trans, CryptoStreamMode.Write, True)
                 Dim binBuff() As Byte = PlainStream.ToArray()
                 csEncr.Write(binBuff, 0, CInt(PlainStream.Length))
                 csEncr.FlushFinalBlock()
@@ -173,9 +173,10 @@ Public Class Crypto
     '' PRIVATE METHODS ==========================================================
 
     Private Function _DecryptFile(ByVal EncryptedFile As String, ByVal PlainFile As String) As Boolean
+        Dim mRead As FileStream = Nothing
         Try
             Dim blnReplace As Boolean = (EncryptedFile.ToLower.Trim = PlainFile.ToLower.Trim)
-            Dim mRead As FileStream = File.OpenRead(EncryptedFile)
+            mRead = File.OpenRead(EncryptedFile)
             Dim mRDM As New RijndaelManaged
             mRDM.Key = mbytKey
             mRDM.IV = mbytIV
@@ -202,6 +203,8 @@ Public Class Crypto
         Catch ex As Exception
             Debug.WriteLine("_DecryptFile Error: " & ex.ToString)
             Return False
+        Finally
+            If mRead IsNot Nothing Then mRead.Close()
         End Try
     End Function
 
@@ -220,21 +223,22 @@ Public Class Crypto
             Return BytesToString(msDecrypt.ToArray())
         Catch ex As Exception
             Debug.WriteLine("_DecryptString Error: " & ex.ToString)
-            Return String.Empty
+            Throw
         End Try
     End Function
 
     Private Function _EncryptFile(ByVal PlainFile As String, ByVal EncryptedFile As String) As Boolean
+        Dim mRead As FileStream = Nothing, mWrite As FileStream = Nothing
         Try
             Dim blnReplace As Boolean = (EncryptedFile.ToLower.Trim = PlainFile.ToLower.Trim)
-            Dim mRead As FileStream = File.OpenRead(PlainFile)
+            mRead = File.OpenRead(PlainFile)
             Dim strTarget As String
             If blnReplace Then
                 strTarget = Path.GetTempFileName
             Else
                 strTarget = EncryptedFile
             End If
-            Dim mWrite As FileStream = File.Create(strTarget)
+            mWrite = File.Create(strTarget)
             Dim mRDM As New RijndaelManaged
             mRDM.Key = mbytKey
             mRDM.IV = mbytIV
@@ -255,6 +259,9 @@ Public Class Crypto
         Catch ex As Exception
             Debug.WriteLine("_EncryptFile Error: " & ex.ToString)
             Return False
+        Finally
+            If mRead IsNot Nothing Then mRead.Close()
+            If mWrite IsNot Nothing Then mWrite.Close()
         End Try
     End Function
 

@@ -2,6 +2,7 @@ Option Strict On
 Option Explicit On
 
 Imports System.IO
+Imports System.Security.Cryptography
 
 Public Class CryptoTests
 
@@ -35,6 +36,9 @@ Public Class CryptoTests
         Dim btCipher As Byte() = oCrypto.EncryptStream(New MemoryStream(btPlain)).ToArray()
         Assert.NotEqual(btPlain, btCipher)
         Assert.Equal(btPlain, oCrypto.DecryptStream(New MemoryStream(btCipher)).ToArray())
+        Dim msCipher As MemoryStream = oCrypto.EncryptStream(New MemoryStream(btPlain))
+        msCipher.Position = 0
+        Assert.Equal(btPlain, oCrypto.DecryptStream(msCipher).ToArray())
     End Sub
 
     <Fact>
@@ -99,11 +103,12 @@ Public Class CryptoTests
         Next
 
         Dim oRight As New Crypto("right"), oWrong As New Crypto("wrong")
-        Assert.Equal("", oWrong.DecryptString(oRight.EncryptString("text")))
+        Assert.Throws(Of CryptographicException)(Function() oWrong.DecryptString(oRight.EncryptString("text")))
+        Assert.Throws(Of CryptographicException)(Function() oWrong.DecryptStream(New MemoryStream(oRight.EncryptStream(New MemoryStream(New Byte(9) {})).ToArray())))
         File.WriteAllText(sFile, "file text")
         Assert.True(oRight.EncryptFile(sFile))
         Assert.False(oWrong.DecryptFile(sFile, Path.GetTempFileName()))
-        Assert.Equal("", oRight.DecryptString("not base64!"))
+        Assert.Throws(Of FormatException)(Function() oRight.DecryptString("not base64!"))
     End Sub
 
 End Class
