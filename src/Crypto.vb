@@ -267,9 +267,8 @@ Public Class Crypto
 
     Private Function _EncryptString(ByVal PlainText As String, ByVal Base64 As Boolean) As String
         Try
-            Dim btTemp As Byte() = BytesFromString(PlainText)
-            Dim msEncrypt As New MemoryStream(btTemp)
-            Dim msCipher As MemoryStream = EncryptStream(msEncrypt)
+            Dim msPlain As New MemoryStream(BytesFromString(PlainText))
+            Dim msCipher As MemoryStream = EncryptStream(msPlain)
             If Base64 Then
                 Return Convert.ToBase64String(msCipher.ToArray)
             Else
