@@ -300,8 +300,7 @@ Public Class Crypto
     End Function
 
     Private Function BytesToString(ByVal byteArray As Byte()) As String
-        Dim enc As Encoding = New UnicodeEncoding()
-        Return enc.GetString(byteArray)
+        Return New UnicodeEncoding().GetString(byteArray)
     End Function
 
     Private Function ReplaceFile(ByVal TempFile As String, ByVal TargetFile As String) As Boolean
